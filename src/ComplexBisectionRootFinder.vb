@@ -550,12 +550,12 @@ Public Class ComplexBisectionRootFinder
             Array.Sort(v, sr)
         End If
         Dim str As String = ""
-        If rounding < 0 Then rounding = 0
+        If rounding < 0 Then rounding = 15
 
         For i As Integer = 0 To roots.Count - 1
             Dim cCur As New Complex(v(i))
-            ' A rounding of 15 or more prints values unrounded, and a negative rounding has
-            ' already become 0.
+            ' A rounding of 15 or more prints values unrounded, and so does a negative rounding
+            ' (none was requested), which has already become 15.
             If rounding < 15 Then
                 Dim dec As Double = Math.Round(cCur.pRe.ToDouble, rounding)
                 Dim deCm As Double = Math.Round(cCur.pIm.ToDouble, rounding)
