@@ -139,7 +139,7 @@ Public Class Polynomial
                 r(k + j) -= q(k) * b.c(j)
             Next
         Next
-        hasRemainder = r.Take(Math.Min(n, r.Count)).Any(Function(z) Not z.IsZero)
+        hasRemainder = r.Take(n).Any(Function(z) Not z.IsZero)
         Return New Polynomial(v, q)
     End Function
 

@@ -73,7 +73,7 @@ Public Class parseMatrix
             pos += 1
             Dim minus As Boolean = s(pos - 1) = "-"c
             Dim e As exprMatrix = Unary()
-            Return If(minus, Join(e, e, New Polynomial(-1.0) * e.value), e)
+            Return If(minus, New exprMatrix(New Polynomial(-1.0) * e.value, e.IsPolynomial), e)
         End If
         Return Power()
     End Function

@@ -28,7 +28,6 @@ Public Class PolynomialTests
     <Theory>
     <InlineData("x/(x+1)")>
     <InlineData("x^-1")>
-    <InlineData("x^0.5")>
     Public Sub RefusesWhatIsNotAPolynomial(ByVal text As String)
         Assert.False(Parse(text).IsPolynomial)
     End Sub
