@@ -54,9 +54,9 @@ Public Class ComplexBisectionRootFinder
             ' More than one "=" is rejected.
             If arrStr.Length > 2 Then Throw New Exception("Error, n/a.")
             If arrStr.Length = 2 Then
-                ' The length becomes text and then a Boolean, so "0" gives False. An empty
-                ' right-hand side leaves the left alone; otherwise "x^2=4" becomes "x^2-(4)".
-                If Trim(CStr(arrStr(1).Length)) Then
+                ' An empty or blank right-hand side leaves the left alone; otherwise "x^2=4"
+                ' becomes "x^2-(4)".
+                If Trim(arrStr(1)).Length Then
                     strPolynomial = arrStr(0) & "-(" & arrStr(1) & ")"
                 End If
             End If
@@ -287,9 +287,8 @@ Public Class ComplexBisectionRootFinder
         For i As Integer = n - 1 To 0 Step -1
             Dim dq As Double = c(i).opModulo
             If res.opModulo < (1 + dq / lda.opModulo) Then
-                ' This stores 1 + c(i)/lead, not its modulus. For x^2-4x+3 it becomes -3, then 4,
-                ' so the result is 4.
-                res = 1 + c(i) / lda
+                ' The bound is 1 + |c(i)/lead| at its largest; for x^2-4x+3 it is 5.
+                res = New Complex(1 + dq / lda.opModulo)
             End If
         Next
 

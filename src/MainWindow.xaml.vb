@@ -86,7 +86,9 @@ Public Class MainWindow
     End Sub
 
     Private Sub cbRounding_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) Handles cbRounding.SelectionChanged
-        If crf IsNot Nothing Then
+        ' While a search runs (btnRoots disabled) the worker still changes crf; its end shows the
+        ' current choices.
+        If crf IsNot Nothing AndAlso btnRoots.IsEnabled Then
             If crf.roots.Count <> 0 Then
                 DisplayResult()
             End If
@@ -94,7 +96,7 @@ Public Class MainWindow
     End Sub
 
     Private Sub chkSort_Checked(sender As Object, e As RoutedEventArgs) Handles chkSort.Checked, chkSort.Unchecked
-        If crf IsNot Nothing Then
+        If crf IsNot Nothing AndAlso btnRoots.IsEnabled Then
             DisplayResult()
         End If
     End Sub

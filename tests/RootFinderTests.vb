@@ -30,6 +30,7 @@ Public Class RootFinderTests
     <InlineData("x^3-6x^2+11x-6", "1. 1 2. 2 3. 3")>
     <InlineData("x^2+1", "1. -i 2. i")>
     <InlineData("x^2=4", "1. -2 2. 2")>
+    <InlineData("x^2-x-1", "1. -0.618034 2. 1.618034")>
     Public Sub FindsEveryRoot(ByVal text As String, ByVal expected As String)
         Assert.Equal(expected, Listing(Solve(text), 6, True))
     End Sub
@@ -71,6 +72,6 @@ Public Class RootFinderTests
     <Fact>
     Public Sub UBoundsFollowsItsDocumentedExample()
         Dim crf As ComplexBisectionRootFinder = ComplexBisectionRootFinder.ParseFromString("x^2-4x+3")
-        Assert.Equal("4", crf.UBounds(crf.p).ToString)
+        Assert.Equal("5", crf.UBounds(crf.p).ToString)
     End Sub
 End Class
