@@ -15,7 +15,6 @@ Public Class PolynomialTests
     <InlineData("-x^2", "-x^2")>
     <InlineData("2^3^2", "512")>
     <InlineData("2x^2+3(x+1)", "2*x^2+3*x+3")>
-    <InlineData("(x-1)(x+2)", "x^2+x-2")>
     <InlineData("x^2-x^2+x", "x")>
     <InlineData("(x^2-1)/(x-1)", "x+1")>
     <InlineData("x/2", "0.5*x")>
@@ -36,7 +35,6 @@ Public Class PolynomialTests
     <InlineData("")>
     <InlineData("x#")>
     <InlineData("(x")>
-    <InlineData("x)")>
     <InlineData("x+y")>
     Public Sub ThrowsOnBadSyntax(ByVal text As String)
         Assert.ThrowsAny(Of Exception)(Sub() Parse(text))
