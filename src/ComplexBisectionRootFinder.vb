@@ -113,7 +113,6 @@ Public Class ComplexBisectionRootFinder
     End Sub
 
     Friend Function FindRoots() As Complex()
-        Dim initialP As New Polynomial(sVar)
         Try
             cancel = False
             ' Only accuracies from 0 to 1e-15 are kept; larger or negative values fall back to
@@ -164,8 +163,6 @@ Public Class ComplexBisectionRootFinder
 
                 For i As Integer = 0 To pt.Length - 1
                     If cancel Then Exit Try
-                    Dim Time As DateTime = Now
-                    Dim TimeTick As Long = Time.Ticks
 
                     If IsValid(pt(i)) Then
                         found = True
@@ -173,8 +170,6 @@ Public Class ComplexBisectionRootFinder
                         Exit For
                     End If
                     For j As Integer = 2 To 3
-                        Time = Now
-                        TimeTick = Time.Ticks
                         If Bisection(p, degree, New Complex(pt(i)), New Complex(pt(j)), res) Then
                             If IsValid(res) Then
                                 found = True
@@ -227,12 +222,7 @@ Public Class ComplexBisectionRootFinder
         nItems += 1
     End Sub
     Public Sub FoundRoot(ByVal root As Complex, ByRef p As Polynomial)
-        Dim nc() As Complex _
-        = {root, New Complex(root.pRe, -root.pIm), New Complex(-root.pRe, root.pIm),
-            New Complex(-root.pRe, -root.pIm)}
-
         p = AddRoot(root)
-        Dim boolAddedRoot As Boolean = True
     End Sub
     Public Function IsValid(ByRef root As Complex) As Boolean
         If root.ToString.IndexOf("NaN") > -1 Then Return False
@@ -242,7 +232,6 @@ Public Class ComplexBisectionRootFinder
         Dim c() As Complex = p.ToComplexArrayCoefficients
 
         Dim r As Complex = Polynomial.EvalComplexFromCoefficients(c, root)
-        Dim radius As Double = 10 ^ (-15 + degree + Math.Log10(root.opModulo) * 3)
 
         Dim y As Double = r.opModulo
         If Double.IsNaN(y) OrElse Double.IsInfinity(y) Then Return False
@@ -332,10 +321,7 @@ Public Class ComplexBisectionRootFinder
             If (listOfFailed(iz)(0) - a).IsZero = True AndAlso (listOfFailed(iz)(1) - bound1).IsZero = True Then Return False
         Next
         Dim a1 As New Complex(a)
-        Dim deltaX As New Complex(bound1)
-
-        Dim time As DateTime = Now
-        Dim timetick As Long = time.Ticks
+        Dim b1 As New Complex(bound1)
 
         Try
             'cit. Alefeld GE, Potra FA, Shi Y (1994) ACM Transactions on Mathematical Software (TOMS) 20: 123-127 ACM.
@@ -388,7 +374,6 @@ Public Class ComplexBisectionRootFinder
                     sf1 = delta
                     Exit Try
                 End If
-                Dim dr As Double = delta.ToDouble
                 For R As Double = delta.ToDouble To delta.ToDouble * (nmax - 1) Step delta.ToDouble
                     For T As Double = (2 * Math.PI / 5) To 2 * Math.PI Step (2 * Math.PI / 5)
                         iteration += 1
@@ -469,10 +454,6 @@ Public Class ComplexBisectionRootFinder
                     End If
                 End If
 
-                If iteration > 5000 Then
-                    iteration = iteration
-                End If
-
             Loop While cnt <> 0
 
         Catch ex As Exception
@@ -486,15 +467,13 @@ Public Class ComplexBisectionRootFinder
         Else
             result = bound1
         End If
-        Dim ts As TimeSpan = New TimeSpan(Now.Ticks - timetick)
-        Dim iElapsed As Integer = CInt(ts.TotalMilliseconds)
         Dim boolValid As Boolean = IsValid(result)
 
         If boolValid = False Then
             ' The pair is stored as it was after the axis shift and before any endpoint moved,
             ' matching the check at the top, so the same call is refused later in this FindRoots
             ' run.
-            AddItemToListOfFailed(a1, deltaX)
+            AddItemToListOfFailed(a1, b1)
         End If
         Return boolValid
     End Function
@@ -502,7 +481,6 @@ Public Class ComplexBisectionRootFinder
 
     Public Function findOpositesSigns(ByVal p As Polynomial, ByVal coefficients() As Complex, ByRef a As Complex, ByRef b As Complex, ByRef m As Complex, Optional ByVal lessThanOne As Boolean = False) As Boolean
         Dim i As Integer
-        Dim c1 As New Complex(a)
         Dim c2 As Complex
         Dim fa As Complex, fm As Complex, fb As Complex
 
