@@ -49,7 +49,7 @@ Public Class MainWindow
         End If
 
         sbTemp.Append(vbCrLf)
-        sbTemp.Append(Math.Round(Math.Round(ts2.TotalSeconds)).ToString + " s")
+        sbTemp.Append(Math.Round(ts2.TotalSeconds).ToString + " s")
         sbTemp.Append(vbCrLf)
         tbRoots.Text = sbTemp.ToString
     End Sub
@@ -57,8 +57,7 @@ Public Class MainWindow
     Private Sub tmr_Tick(sender As Object, e As EventArgs) Handles tmr.Tick
 
         tbRoots.Text = "Please, wait... "
-        Dim ts2 As New TimeSpan
-        ts2 = New TimeSpan(Now.Ticks - ts)
+        Dim ts2 As New TimeSpan(Now.Ticks - ts)
 
         tbRoots.Text += Math.Round((ts2.TotalSeconds)).ToString + vbCrLf
         If sRoots <> "" Then
@@ -101,7 +100,7 @@ Public Class MainWindow
         End If
     End Sub
 
-    Sub w(p1 As Polynomial)
+    Sub FindAllRoots(p1 As Polynomial)
 
         Dim nOldDegree As Integer = crf.p.Degree
 
@@ -109,8 +108,7 @@ Public Class MainWindow
         ' cancel, or when a pass finds nothing new.
         Do While crf.p.Degree > 0 AndAlso Not crf.cancel
             crf.FindRoots()
-            Dim sRoots As String = crf.roots.Count.ToString
-            reportProgress(sRoots)
+            reportProgress(crf.roots.Count.ToString)
 
             If nOldDegree = crf.p.Degree Then
                 Exit Do
@@ -151,20 +149,14 @@ Public Class MainWindow
             Dim sExpression As String
             sExpression = tbPolynomial.Text
 
-            Dim a1 As Action(Of Object) = AddressOf Me.w
+            Dim a1 As Action(Of Object) = AddressOf Me.FindAllRoots
 
             crf = ComplexBisectionRootFinder.ParseFromString(sExpression)
 
             ' Index 0 keeps the finder's own accuracy. The text "epsilon_x1e-300" never parses as
             ' a Double, so that choice ends up as 1.0E-300.
             If cbAccuracy.SelectedIndex > 0 Then
-                Dim i As Object
-                With cbAccuracy.SelectedItem
-                    i = .content
-                End With
-                If Not _
-                            Double.TryParse(i,
-                                            crf.accuracy) Then
+                If Not Double.TryParse(cbAccuracy.SelectedItem.Content, crf.accuracy) Then
                     crf.accuracy = 1.0E-300
                 End If
             End If

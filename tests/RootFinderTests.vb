@@ -7,7 +7,7 @@ Public Class RootFinderTests
         Globalization.CultureInfo.CurrentCulture = New Globalization.CultureInfo("en-US")
     End Sub
 
-    ''' <summary>Parses and searches as MainWindow.w does.</summary>
+    ''' <summary>Parses and searches as MainWindow.FindAllRoots does.</summary>
     Private Shared Function Solve(ByVal text As String) As ComplexBisectionRootFinder
         Dim crf As ComplexBisectionRootFinder = ComplexBisectionRootFinder.ParseFromString(text)
         Dim nOldDegree As Integer = crf.p.Degree
